@@ -688,7 +688,7 @@ Public Class DBConn
                     End If
                 Next
                 If ResStr.EndsWith(";") Then
-                    ResStr = ResStr.Substring(1, ResStr.Length - 2)
+                    ResStr = ResStr.Substring(0, ResStr.Length - 1)
                 End If
                 If ResStr.Trim.Length > 0 Then
                     RetValue.Add("ELAKID", ResStr)

@@ -1105,7 +1105,7 @@ Public Class VerkehrObjFunctions
 
 						Dim Att_Height As Double = -1
 						If tmpAttArr.GetUpperBound(0) >= 2 Then
-							Val(tmpAttArr(2).ToString.Replace(",", "."))
+							Att_Height = Val(tmpAttArr(2).ToString.Replace(",", "."))
 						End If
 						Dim Att_WidthF As Double = -1
 						If tmpAttArr.GetUpperBound(0) >= 3 Then
@@ -1243,6 +1243,48 @@ Public Class VerkehrObjFunctions
 		End If
 
 		Return RetVal
+	End Function
+
+	''' <summary>
+	''' Zeichnet die Verweislinie einer Betrachtung: der Block, den das Attribut '$BLINSLINE_MAST;<Block>'
+	''' nennt, wird an der Attributposition (Mast) eingefügt, zur Betrachtung gedreht und auf den Abstand
+	''' skaliert (Blocklänge 1 in X)
+	''' </summary>
+	''' <param name="AcadDoc">aktuelles Doc</param>
+	''' <param name="TrAct">akt. Transaktion</param>
+	''' <param name="ModSp">Modelspace</param>
+	''' <param name="BlRef">Blockreferenz der Betrachtung</param>
+	''' <param name="AttRef">Verweis-Attribut '$BLINSLINE_MAST;...' der Betrachtung</param>
+	''' <param name="draw3D">3D=TRUE (wie in drawObjFromDB wird nur 2D gezeichnet)</param>
+	''' <returns>ID der Verweislinie, ObjectId.Null wenn keine gezeichnet werden kann</returns>
+	Public Shared Function updateVerweisLinie(ByVal AcadDoc As Document,
+											  ByVal TrAct As Transaction,
+											  ByVal ModSp As BlockTableRecord,
+											  ByVal BlRef As BlockReference,
+											  ByVal AttRef As AttributeReference,
+											  ByVal draw3D As Boolean) As ObjectId
+		Dim RetID As ObjectId = ObjectId.Null
+		If BlRef Is Nothing OrElse AttRef Is Nothing Then Return RetID
+
+		Dim LineBlName As String = Mid(AttRef.Tag, AttRef.Tag.IndexOf(";") + 2).Trim.ToUpper
+		Dim MastPnt As Point3d = Nothing
+		If LineBlName.Length = 0 OrElse Not getTextPositionPoint(TrAct, AttRef.ObjectId, MastPnt) Then Return RetID
+		MastPnt = New Point3d(MastPnt.X, MastPnt.Y, 0)
+		Dim BetrPnt As New Point3d(BlRef.Position.X, BlRef.Position.Y, 0)
+		Dim LineLength As Double = MastPnt.DistanceTo(BetrPnt)
+		If LineLength < 0.0001 Then Return RetID
+
+		' The symbol file is taken from the block list of init; a block already in the drawing
+		' is used as it is.
+		Dim LineBlFile As String = LineBlName
+		If pBlockFullFileNames IsNot Nothing AndAlso pBlockFullFileNames.Contains(LineBlName) Then
+			LineBlFile = pBlockFullFileNames(LineBlName).ToString
+		End If
+		RetID = BlockRefInsert(TrAct, ModSp, LineBlFile, MastPnt, BlRef.LayerId, New Scale3d(LineLength, 1, 1),
+							   Math.Atan2(BetrPnt.Y - MastPnt.Y, BetrPnt.X - MastPnt.X), True, MsgTypes.Err)
+		If Not RetID.IsValid Then RetID = ObjectId.Null
+
+		Return RetID
 	End Function
 
 	Public Shared Function delAllFromModelspace() As Boolean
