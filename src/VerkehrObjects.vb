@@ -37,7 +37,7 @@ Public Class VerkehrObjects
                             ' The array grows by one per hit: upper bound -1 becomes 0, giving
                             ' length 1.
                             ReDim Preserve getVerkehrObject_ByID(getVerkehrObject_ByID.GetUpperBound(0) + 1)
-                            getVerkehrObject_ByID(getVerkehrObject_ByID.GetUpperBound(0)) = voj
+                            getVerkehrObject_ByID.SetValue(voj, getVerkehrObject_ByID.GetUpperBound(0))
                             If FindFirstOnly Then Exit For
                         End If
                     End If

@@ -1,0 +1,81 @@
+''' <summary>
+''' Answers the module's modal dialogs as a user would: a timer on the test thread ticks inside
+''' each modal loop, records and closes message boxes, and runs the steps queued for a form by
+''' its type name, one step a tick.
+''' </summary>
+Friend Class FormDriver
+    Implements IDisposable
+
+    Public ReadOnly Messages As New List(Of String)
+    Private ReadOnly pSteps As New Dictionary(Of String, Queue(Of Action(Of Form)))
+    Private WithEvents pTimer As New Timer With {.Interval = 40}
+    Private pBusy As Boolean = False
+
+    Public Sub New()
+        pTimer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Queues steps for the next forms of this type; a step's form stays open unless a step
+    ''' closes it.
+    ''' </summary>
+    Public Sub Answer(ByVal FormTypeName As String, ParamArray Steps() As Action(Of Form))
+        If Not pSteps.ContainsKey(FormTypeName) Then pSteps(FormTypeName) = New Queue(Of Action(Of Form))
+        For Each aStep In Steps
+            pSteps(FormTypeName).Enqueue(aStep)
+        Next
+    End Sub
+
+    Public Function Pending(ByVal FormTypeName As String) As Integer
+        Return If(pSteps.ContainsKey(FormTypeName), pSteps(FormTypeName).Count, 0)
+    End Function
+
+    Private Sub pTimer_Tick(sender As Object, e As EventArgs) Handles pTimer.Tick
+        For Each aForm As Form In Application.OpenForms.Cast(Of Form).ToList
+            Dim TextField = aForm.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            If TextField IsNot Nothing Then
+                Messages.Add(CStr(TextField.GetValue(aForm)))
+                aForm.Close()
+            End If
+        Next
+        If pBusy Then Exit Sub
+        ' The topmost open form of a queued type takes its next step.
+        For Each aForm As Form In Application.OpenForms.Cast(Of Form).Reverse.ToList
+            If aForm.Visible AndAlso pSteps.ContainsKey(aForm.GetType.Name) AndAlso pSteps(aForm.GetType.Name).Count > 0 Then
+                pBusy = True
+                Try
+                    pSteps(aForm.GetType.Name).Dequeue()(aForm)
+                Finally
+                    pBusy = False
+                End Try
+                Exit For
+            End If
+        Next
+    End Sub
+
+    Public Shared Function Ctl(Of T As Control)(ByVal aForm As Form, ByVal Name As String) As T
+        Return DirectCast(aForm.Controls.Find(Name, True)(0), T)
+    End Function
+
+    Public Shared Sub Click(ByVal aForm As Form, ByVal ButtonName As String)
+        Ctl(Of Button)(aForm, ButtonName).PerformClick()
+    End Sub
+
+    ''' <summary>
+    ''' Steps that fill the login dialog and press OK.
+    ''' </summary>
+    Public Shared Function Login(ByVal AccessType As String, ByVal ConnStr As String, ByVal User As String, ByVal Pwd As String) As Action(Of Form)
+        Return Sub(f)
+                   Ctl(Of ComboBox)(f, "COMB_DBAccessType").SelectedItem = AccessType
+                   Ctl(Of TextBox)(f, "TXT_DBConnection").Text = ConnStr
+                   Ctl(Of TextBox)(f, "TXT_HMapVerkDB_UserName").Text = User
+                   Ctl(Of TextBox)(f, "TXT_HMapVerkDB_UserPwd").Text = Pwd
+                   Click(f, "CMD_OK")
+               End Sub
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        pTimer.Stop()
+        pTimer.Dispose()
+    End Sub
+End Class
