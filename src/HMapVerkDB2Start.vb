@@ -28,7 +28,7 @@ Public Class HMapVerkDB2Start
     Private Shared Sub initSymbols()
         Try
             VerkehrObjFunctions.init(Nothing, FileIO.SearchOption.SearchAllSubDirectories)
-        Catch ex As Exception
+        Catch ex As System.Exception
             MessageAdd("Symbolverzeichnis konnte nicht gelesen werden", "TORTERIO.HMap.HMapVerkDB2.HMapVerkDB2Start.Initialize", ex)
         End Try
     End Sub

@@ -66,6 +66,9 @@ Friend Class FormDriver
     ''' </summary>
     Public Shared Function Login(ByVal AccessType As String, ByVal ConnStr As String, ByVal User As String, ByVal Pwd As String) As Action(Of Form)
         Return Sub(f)
+                   ' Unselected first, so that the change event stores the type even when it
+                   ' is the item already shown.
+                   Ctl(Of ComboBox)(f, "COMB_DBAccessType").SelectedIndex = -1
                    Ctl(Of ComboBox)(f, "COMB_DBAccessType").SelectedItem = AccessType
                    Ctl(Of TextBox)(f, "TXT_DBConnection").Text = ConnStr
                    Ctl(Of TextBox)(f, "TXT_HMapVerkDB_UserName").Text = User

@@ -121,8 +121,10 @@ Namespace TORTERIO.TORTERIOAcadConn
             Dim Scope As SearchOption = If(SubFolders, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly)
             For Each Folder As String In Folders
                 If Folder IsNot Nothing AndAlso Directory.Exists(Folder) Then
-                    Dim Found() As String = Directory.GetFiles(Folder, BlName & ".dwg", Scope)
-                    If Found.Length > 0 Then Return Found(0)
+                    ' File names compare without case, as on the host's file system.
+                    For Each Found As String In Directory.GetFiles(Folder, "*", Scope)
+                        If String.Equals(Path.GetFileName(Found), BlName & ".dwg", StringComparison.OrdinalIgnoreCase) Then Return Found
+                    Next
                 End If
             Next
             Return ""
