@@ -9,7 +9,8 @@ Friend Class FormDriver
     Public ReadOnly Messages As New List(Of String)
     Private ReadOnly pSteps As New Dictionary(Of String, Queue(Of Action(Of Form)))
     Private WithEvents pTimer As New Timer With {.Interval = 40}
-    Private pBusy As Boolean = False
+    Private ReadOnly pBusy As New HashSet(Of Form)
+    Private ReadOnly pIdleSince As New Dictionary(Of Form, Date)
 
     Public Sub New()
         pTimer.Start()
@@ -38,17 +39,35 @@ Friend Class FormDriver
                 aForm.Close()
             End If
         Next
-        If pBusy Then Exit Sub
-        ' The topmost open form of a queued type takes its next step.
+        ' The topmost open form of a queued type takes its next step. The step runs posted, not
+        ' inside this tick, so that the timer goes on ticking in dialogs the step opens.
         For Each aForm As Form In Application.OpenForms.Cast(Of Form).Reverse.ToList
+            If pBusy.Contains(aForm) Then Exit For
             If aForm.Visible AndAlso pSteps.ContainsKey(aForm.GetType.Name) AndAlso pSteps(aForm.GetType.Name).Count > 0 Then
-                pBusy = True
-                Try
-                    pSteps(aForm.GetType.Name).Dequeue()(aForm)
-                Finally
-                    pBusy = False
-                End Try
+                Dim StepForm As Form = aForm
+                Dim NextStep As Action(Of Form) = pSteps(aForm.GetType.Name).Dequeue()
+                pBusy.Add(StepForm)
+                StepForm.BeginInvoke(Sub()
+                                         Try
+                                             NextStep(StepForm)
+                                         Finally
+                                             pBusy.Remove(StepForm)
+                                         End Try
+                                     End Sub)
                 Exit For
+            End If
+        Next
+        ' A dialog left without steps is closed after a while, so that a test fails instead of
+        ' waiting forever.
+        For Each aForm As Form In Application.OpenForms.Cast(Of Form).ToList
+            If aForm.Visible AndAlso Not pBusy.Contains(aForm) AndAlso Pending(aForm.GetType.Name) = 0 Then
+                If Not pIdleSince.ContainsKey(aForm) Then pIdleSince(aForm) = Now
+                If Now - pIdleSince(aForm) > TimeSpan.FromSeconds(5) Then
+                    Messages.Add("unanswered " & aForm.GetType.Name)
+                    aForm.Close()
+                End If
+            Else
+                pIdleSince.Remove(aForm)
             End If
         Next
     End Sub

@@ -47,11 +47,21 @@ Friend Module TestEnv
         Dim DwgPath As String = Nothing
         If Drawing IsNot Nothing Then
             DwgPath = Path.Combine(WorkDir, Drawing)
-            If Not File.Exists(DwgPath) Then File.Copy(Path.Combine(DataDir, "drawings", Drawing), DwgPath)
+            File.Copy(Path.Combine(DataDir, "drawings", Drawing), DwgPath, True)
         End If
         Dim Output As New StringWriter
         AcadStandIn.Host.Run(GetType(HMapVerkDB2Start).Assembly.Location, DwgPath, New StringReader(String.Join(vbLf, Lines) & vbLf), Output)
         Return Output.ToString
+    End Function
+
+    ''' <summary>
+    ''' Logs in and saves every object of the mast drawing (the view, its group, a grouped colour sign
+    ''' and a loose grey sign under mast V00001).
+    ''' </summary>
+    Public Function SaveMast(Optional AccessType As String = Oracle) As String
+        Using Driver = LoginDriver(AccessType)
+            Return Run("mast.dwg", "HMAPVERKLOGIN", "HMAPVERKSAVETODB", "ALL")
+        End Using
     End Function
 
     Public Function Doc() As Document
