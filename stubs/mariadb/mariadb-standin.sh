@@ -1,5 +1,6 @@
 #!/bin/bash
-# Stand-in for the Oracle server: a MariaDB server in sql_mode ORACLE,EMPTY_STRING_IS_NULL with
+# Stand-in for the Oracle server: a MariaDB server in sql_mode ORACLE,EMPTY_STRING_IS_NULL and
+# NO_BACKSLASH_ESCAPES (a backslash in a literal is a plain character, as in Oracle), with
 # lower-case table names, on 127.0.0.1 port 3310, data folder <repo>/.dbdata (git-ignored, socket
 # in it), schema src/Schema/VERKEHRZK.sql, a stored function TO_NUMBER for Oracle's built-in and
 # the login user hmapverk (password hmapverk) with all rights on VERKEHRZK.
@@ -20,7 +21,7 @@ if ! mariadb-admin --no-defaults --socket="$SOCK" -uroot status >/dev/null 2>&1;
     setsid mariadbd --no-defaults --user=root --datadir="$DATA/db" --socket="$SOCK" \
         --pid-file="$DATA/mariadbd.pid" --log-error="$DATA/mariadbd.err" \
         --bind-address=127.0.0.1 --port=$PORT --skip-name-resolve \
-        --lower-case-table-names=1 --sql-mode=ORACLE,EMPTY_STRING_IS_NULL \
+        --lower-case-table-names=1 --sql-mode=ORACLE,EMPTY_STRING_IS_NULL,NO_BACKSLASH_ESCAPES \
         </dev/null >/dev/null 2>&1 &
     for i in $(seq 1 60); do
         mariadb-admin --no-defaults --socket="$SOCK" -uroot status >/dev/null 2>&1 && break
