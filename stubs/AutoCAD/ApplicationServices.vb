@@ -4,15 +4,6 @@ Imports AcadStandIn
 
 Namespace Autodesk.AutoCAD.ApplicationServices
 
-    Public Enum DocumentLockMode
-        NotLocked = 0
-        Write = 4
-        AutoWrite = 8
-        ProtectedAutoWrite = 20
-        Read = 32
-        ExclusiveWrite = 64
-    End Enum
-
     Public Class DocumentLock
         Implements IDisposable
         Private ReadOnly kDoc As Document
@@ -61,9 +52,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Public Function LockDocument() As DocumentLock
             Return New DocumentLock(Me)
         End Function
-        Public Function LockDocument(lockMode As DocumentLockMode, globalCommandName As String, localCommandName As String, promptIfFails As Boolean) As DocumentLock
-            Return New DocumentLock(Me)
-        End Function
         ''' <summary>Queues the text as command line input, taken when the running command has ended.</summary>
         Public Sub SendStringToExecute(command As String, activate As Boolean, wrapUpInactiveDoc As Boolean, echoCommand As Boolean)
             CommandLine.QueueAfterCommand(command)
@@ -82,16 +70,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Set(value As Document)
                 pActive = value
             End Set
-        End Property
-        Public ReadOnly Property CurrentDocument As Document
-            Get
-                Return pActive
-            End Get
-        End Property
-        Public ReadOnly Property Count As Integer
-            Get
-                Return docs.Count
-            End Get
         End Property
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return docs.GetEnumerator
@@ -140,12 +118,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         End Property
         Public Shared Function ShowModalDialog(formToShow As System.Windows.Forms.Form) As System.Windows.Forms.DialogResult
             Return formToShow.ShowDialog()
-        End Function
-        Public Shared Function ShowModalDialog(owner As System.Windows.Forms.IWin32Window, formToShow As System.Windows.Forms.Form) As System.Windows.Forms.DialogResult
-            Return formToShow.ShowDialog(owner)
-        End Function
-        Public Shared Function ShowModalDialog(owner As System.Windows.Forms.IWin32Window, formToShow As System.Windows.Forms.Form, persistSizeAndPosition As Boolean) As System.Windows.Forms.DialogResult
-            Return formToShow.ShowDialog(owner)
         End Function
     End Class
 End Namespace

@@ -15,11 +15,6 @@ Namespace Autodesk.AutoCAD.Colors
         Public Sub New(alpha As Byte)
             pAlpha = alpha
         End Sub
-        Public ReadOnly Property Alpha As Byte
-            Get
-                Return pAlpha
-            End Get
-        End Property
     End Structure
 
     ''' <summary>An entity or layer colour: by layer, by block, an AutoCAD Color Index (1..255) or RGB.</summary>
@@ -80,21 +75,6 @@ Namespace Autodesk.AutoCAD.Colors
         Public ReadOnly Property Blue As Byte
             Get
                 Return pRgb.B
-            End Get
-        End Property
-        Public ReadOnly Property IsByLayer As Boolean
-            Get
-                Return pMethod = ColorMethod.ByLayer
-            End Get
-        End Property
-        Public ReadOnly Property IsByBlock As Boolean
-            Get
-                Return pMethod = ColorMethod.ByBlock
-            End Get
-        End Property
-        Public ReadOnly Property IsByAci As Boolean
-            Get
-                Return pMethod = ColorMethod.ByAci
             End Get
         End Property
         Public Overrides Function ToString() As String

@@ -25,13 +25,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Newest = 33
     End Enum
 
-    Public Enum FileOpenMode
-        OpenForReadAndReadShare = 1
-        OpenForReadAndWriteNoShare = 2
-        OpenForReadAndAllShare = 3
-        OpenTryForReadShare = 4
-    End Enum
-
     Public Class Database
         Implements IDisposable
         Friend ReadOnly Objects As New Dictionary(Of Long, IdEntry)
@@ -49,9 +42,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub New(buildDefaultDrawing As Boolean, noDocument As Boolean)
             pTM = New TransactionManager(Me)
             If buildDefaultDrawing Then BuildDefaults()
-        End Sub
-        Public Sub New()
-            Me.New(True, False)
         End Sub
 
         Friend Sub BuildDefaults()
@@ -127,11 +117,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return pRegAppTable
             End Get
         End Property
-        Public ReadOnly Property NamedObjectsDictionaryId As ObjectId
-            Get
-                Return pNod
-            End Get
-        End Property
         Public ReadOnly Property CurrentSpaceId As ObjectId
             Get
                 Return Table(Of BlockTable)(pBlockTable)(BlockTableRecord.ModelSpace)
@@ -204,26 +189,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public Function TryGetObjectId(handle As Handle, ByRef id As ObjectId) As Boolean
-            Dim e As IdEntry = Nothing
-            If Objects.TryGetValue(handle.Value, e) Then id = New ObjectId(e) : Return True
-            id = ObjectId.Null
-            Return False
-        End Function
-        Public Function GetObjectId(createIfNotFound As Boolean, objHandle As Handle, identifier As Integer) As ObjectId
-            Dim id As ObjectId
-            If TryGetObjectId(objHandle, id) Then Return id
-            Throw New Runtime.Exception(ErrorStatus.KeyNotFound, "handle " & objHandle.ToString)
-        End Function
-
         Friend Function RegAppExists(name As String) As Boolean
             Return Table(Of RegAppTable)(pRegAppTable).Has(name)
         End Function
 
         ' ---- files ----
-        Public Sub ReadDwgFile(fileName As String, mode As FileOpenMode, allowCPConversion As Boolean, password As String)
-            ReadDwgFile(fileName, System.IO.FileShare.Read, allowCPConversion, password)
-        End Sub
         Public Sub ReadDwgFile(fileName As String, shareMode As System.IO.FileShare, allowCPConversion As Boolean, password As String)
             If Not System.IO.File.Exists(fileName) Then Throw New Runtime.Exception(ErrorStatus.FileNotFound, fileName)
             If pBlockTable.IsNull Then BuildDefaults()

@@ -113,12 +113,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If tr Is Nothing Then Throw New Runtime.Exception(ErrorStatus.NotApplicable, "no transaction")
             Return tr.GetObject(Me, mode)
         End Function
-        Public Shared Operator =(a As ObjectId, b As ObjectId) As Boolean
-            Return a.E Is b.E
-        End Operator
-        Public Shared Operator <>(a As ObjectId, b As ObjectId) As Boolean
-            Return a.E IsNot b.E
-        End Operator
         Public Overrides Function Equals(obj As Object) As Boolean
             Return TypeOf obj Is ObjectId AndAlso CType(obj, ObjectId).E Is E
         End Function
@@ -141,31 +135,17 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function Add(id As ObjectId) As Integer
             items.Add(id) : Return items.Count - 1
         End Function
-        Public Sub Remove(id As ObjectId)
-            items.Remove(id)
-        End Sub
         Public Function Contains(id As ObjectId) As Boolean
             Return items.Contains(id)
         End Function
         Public Function IndexOf(id As ObjectId) As Integer
             Return items.IndexOf(id)
         End Function
-        Default Public Property Item(index As Integer) As ObjectId
-            Get
-                Return items(index)
-            End Get
-            Set(value As ObjectId)
-                items(index) = value
-            End Set
-        End Property
         Public ReadOnly Property Count As Integer
             Get
                 Return items.Count
             End Get
         End Property
-        Public Sub Clear()
-            items.Clear()
-        End Sub
         Public Sub CopyTo(array As ObjectId(), index As Integer)
             items.CopyTo(array, index)
         End Sub
@@ -182,17 +162,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function Add(value As DBObject) As Integer
             items.Add(value) : Return items.Count - 1
         End Function
-        Public Sub Remove(value As DBObject)
-            items.Remove(value)
-        End Sub
-        Public Function Contains(value As DBObject) As Boolean
-            Return items.Contains(value)
-        End Function
-        Default Public ReadOnly Property Item(index As Integer) As DBObject
-            Get
-                Return items(index)
-            End Get
-        End Property
         Public ReadOnly Property Count As Integer
             Get
                 Return items.Count
@@ -210,9 +179,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private ReadOnly pValue As Object
         Public Sub New(typeCode As Integer, value As Object)
             pCode = CShort(typeCode) : pValue = value
-        End Sub
-        Public Sub New(typeCode As Integer)
-            pCode = CShort(typeCode)
         End Sub
         Public ReadOnly Property TypeCode As Short
             Get
@@ -291,27 +257,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return pErased OrElse (kEntry IsNot Nothing AndAlso kEntry.Removed)
             End Get
         End Property
-        Public ReadOnly Property IsNewObject As Boolean
-            Get
-                Return kEntry Is Nothing
-            End Get
-        End Property
         Public ReadOnly Property IsWriteEnabled As Boolean
             Get
                 If kEntry Is Nothing OrElse kWriteOpen Then Return True
                 Return kEntry.Db.TransactionManager.CreatedInOpenTransaction(Me)
             End Get
         End Property
-        Public ReadOnly Property IsReadEnabled As Boolean
-            Get
-                Return True
-            End Get
-        End Property
         Public Sub UpgradeOpen()
             kWriteOpen = True
-        End Sub
-        Public Sub DowngradeOpen()
-            kWriteOpen = False
         End Sub
 
         ''' <summary>Records the state before the first change in the open transaction (if any).</summary>
@@ -447,17 +400,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Stack.Add(t)
             Return t
         End Function
-        Public Function StartOpenCloseTransaction() As Transaction
-            Return StartTransaction()
-        End Function
         Public ReadOnly Property TopTransaction As Transaction
             Get
                 Return If(Stack.Count = 0, Nothing, Stack(Stack.Count - 1))
-            End Get
-        End Property
-        Public ReadOnly Property NumberOfActiveTransactions As Integer
-            Get
-                Return Stack.Count
             End Get
         End Property
         Public Sub AddNewlyCreatedDBObject(obj As DBObject, add As Boolean)
@@ -465,17 +410,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If t Is Nothing Then Throw New Runtime.Exception(ErrorStatus.NotApplicable, "no transaction")
             t.AddNewlyCreatedDBObject(obj, add)
         End Sub
-        Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
-            Return GetObject(id, mode, False, False)
-        End Function
-        Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
-            Return GetObject(id, mode, openErased, False)
-        End Function
-        Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean, forceOpenOnLockedLayer As Boolean) As DBObject
-            Dim t As Transaction = TopTransaction
-            If t Is Nothing Then Throw New Runtime.Exception(ErrorStatus.NotApplicable, "no transaction")
-            Return t.GetObject(id, mode, openErased, forceOpenOnLockedLayer)
-        End Function
 
         Friend Sub RecordChange(o As DBObject)
             Dim t As Transaction = TopTransaction
@@ -611,9 +545,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return p
             End Get
         End Property
-        Public Function Contains(key As ObjectId) As Boolean
-            Return map.ContainsKey(key)
-        End Function
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return map.Values.GetEnumerator
         End Function

@@ -68,7 +68,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Property UseBasePoint As Boolean
         Public Property BasePoint As Point3d
         Public Property AllowNone As Boolean
-        Public Property UseDashedLine As Boolean
         Public Sub New(message As String)
             MyBase.New(message)
         End Sub
@@ -84,7 +83,6 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     Public Class PromptStringOptions
         Inherits PromptOptions
-        Public Property AllowSpaces As Boolean
         Public Property DefaultValue As String
         Public Property UseDefaultValue As Boolean
         Public Sub New(message As String)
@@ -94,27 +92,14 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     Public Class PromptEntityOptions
         Inherits PromptOptions
-        Friend ReadOnly Allowed As New List(Of KeyValuePair(Of Type, Boolean))
-        Friend RejectMessage As String = "Invalid selection."
         Public Property AllowNone As Boolean
         Public Sub New(message As String)
             MyBase.New(message)
-        End Sub
-        Public Sub SetRejectMessage(message As String)
-            RejectMessage = message
-        End Sub
-        Public Sub AddAllowedClass(type As Type, exactMatch As Boolean)
-            Allowed.Add(New KeyValuePair(Of Type, Boolean)(type, exactMatch))
         End Sub
     End Class
 
     Public Class PromptSelectionOptions
         Public Property MessageForAdding As String
-        Public Property MessageForRemoval As String
-        Public Property SingleOnly As Boolean
-        Public Property SinglePickInSpace As Boolean
-        Public Property AllowDuplicates As Boolean
-        Public Property RejectObjectsOnLockedLayers As Boolean
     End Class
 
     Public Class SelectedObject
@@ -130,22 +115,9 @@ Namespace Autodesk.AutoCAD.EditorInput
         Friend Sub New(ids As IEnumerable(Of ObjectId))
             Me.ids = ids.ToList
         End Sub
-        Public Shared Function FromObjectIds(ids As ObjectId()) As SelectionSet
-            Return New SelectionSet(ids)
-        End Function
         Public Function GetObjectIds() As ObjectId()
             Return ids.ToArray
         End Function
-        Public ReadOnly Property Count As Integer
-            Get
-                Return ids.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(index As Integer) As SelectedObject
-            Get
-                Return New SelectedObject(ids(index))
-            End Get
-        End Property
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return ids.Select(Function(i) New SelectedObject(i)).ToList.GetEnumerator
         End Function
@@ -161,9 +133,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Sub New(value As TypedValue())
             values = value
         End Sub
-        Public Function GetFilter() As TypedValue()
-            Return values
-        End Function
 
         Friend Function Matches(ent As Entity) As Boolean
             Dim i As Integer = 0
@@ -283,8 +252,6 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public Class Editor
         Private ReadOnly kDoc As ApplicationServices.Document
         Private pImplied As New List(Of ObjectId)
-        ''' <summary>How often Regen was called (nothing is drawn).</summary>
-        Public ReadOnly Property RegenCount As Integer
 
         Friend Sub New(doc As ApplicationServices.Document)
             kDoc = doc
@@ -292,11 +259,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public ReadOnly Property Document As ApplicationServices.Document
             Get
                 Return kDoc
-            End Get
-        End Property
-        Public ReadOnly Property CurrentUserCoordinateSystem As Matrix3d
-            Get
-                Return Matrix3d.Identity
             End Get
         End Property
 
@@ -311,15 +273,11 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Sub UpdateScreen()
         End Sub
         Public Sub Regen()
-            _RegenCount += 1
         End Sub
         Public Sub PostCommandPrompt()
         End Sub
 
         ' ---- points ----
-        Public Function GetPoint(message As String) As PromptPointResult
-            Return GetPoint(New PromptPointOptions(message))
-        End Function
         Public Function GetPoint(options As PromptPointOptions) As PromptPointResult
             While True
                 Dim line As String = CommandLine.Prompt(options.Message)
@@ -331,9 +289,6 @@ Namespace Autodesk.AutoCAD.EditorInput
                 CommandLine.Write(vbLf & "Point or option keyword required.")
             End While
             Return Nothing
-        End Function
-        Public Function GetCorner(message As String, basePoint As Point3d) As PromptPointResult
-            Return GetPoint(New PromptCornerOptions(message, basePoint))
         End Function
         Public Function GetCorner(options As PromptCornerOptions) As PromptPointResult
             Return GetPoint(options)
@@ -374,15 +329,10 @@ Namespace Autodesk.AutoCAD.EditorInput
                 End If
                 Dim ids As List(Of ObjectId) = ByHandles(line, Nothing)
                 If ids.Count = 1 Then
-                    Dim ent As Entity = CType(ids(0).E.Obj, Entity)
-                    If options.Allowed.Count = 0 OrElse options.Allowed.Any(Function(a) If(a.Value, ent.GetType Is a.Key, a.Key.IsInstanceOfType(ent))) Then
-                        Dim ext As Extents3d? = ent.ExtentsOrNothing(Matrix3d.Identity)
-                        Return New PromptEntityResult(PromptStatus.OK, ids(0), If(ext.HasValue, ext.Value.MinPoint, Point3d.Origin))
-                    End If
-                    CommandLine.Write(vbLf & options.RejectMessage)
-                Else
-                    CommandLine.Write(vbLf & "Nothing selected.")
+                    Dim ext As Extents3d? = CType(ids(0).E.Obj, Entity).ExtentsOrNothing(Matrix3d.Identity)
+                    Return New PromptEntityResult(PromptStatus.OK, ids(0), If(ext.HasValue, ext.Value.MinPoint, Point3d.Origin))
                 End If
+                CommandLine.Write(vbLf & "Nothing selected.")
             End While
             Return Nothing
         End Function
@@ -412,20 +362,11 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return New PromptSelectionResult(PromptStatus.OK, New SelectionSet(l))
         End Function
 
-        Public Function SelectAll() As PromptSelectionResult
-            Return SelectAll(Nothing)
-        End Function
         Public Function SelectAll(filter As SelectionFilter) As PromptSelectionResult
             Return Result(Candidates(filter))
         End Function
         Public Function GetSelection() As PromptSelectionResult
             Return GetSelection(New PromptSelectionOptions, Nothing)
-        End Function
-        Public Function GetSelection(filter As SelectionFilter) As PromptSelectionResult
-            Return GetSelection(New PromptSelectionOptions, filter)
-        End Function
-        Public Function GetSelection(options As PromptSelectionOptions) As PromptSelectionResult
-            Return GetSelection(options, Nothing)
         End Function
         ''' <summary>In a command with CommandFlags.UsePickSet, a pickfirst selection is taken (filtered) without asking.</summary>
         Public Function GetSelection(options As PromptSelectionOptions, filter As SelectionFilter) As PromptSelectionResult

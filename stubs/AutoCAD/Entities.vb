@@ -11,7 +11,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend pLayer As String = ""
         Friend pLinetype As String = "ByLayer"
         Friend pColor As Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
-        Friend pVisible As Boolean = True
 
         Private Function Db() As Database
             Return If(Database, HostApplicationServices.WorkingDatabase)
@@ -61,14 +60,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Touch() : pLinetype = value
             End Set
         End Property
-        Public Property Color As Color
-            Get
-                Return pColor
-            End Get
-            Set(value As Color)
-                Touch() : pColor = value
-            End Set
-        End Property
         Public Property ColorIndex As Integer
             Get
                 Return pColor.ColorIndex
@@ -76,19 +67,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Set(value As Integer)
                 Touch() : pColor = Color.FromColorIndex(ColorMethod.ByAci, CShort(value))
             End Set
-        End Property
-        Public Property Visible As Boolean
-            Get
-                Return pVisible
-            End Get
-            Set(value As Boolean)
-                Touch() : pVisible = value
-            End Set
-        End Property
-        Public ReadOnly Property BlockId As ObjectId
-            Get
-                Return pOwner
-            End Get
         End Property
 
         ''' <summary>Extents in world coordinates; throws eInvalidExtents for an entity without geometry.</summary>
@@ -120,14 +98,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public MustInherit Class Curve
         Inherits Entity
         Public MustOverride ReadOnly Property StartPoint As Point3d
-        Public MustOverride ReadOnly Property EndPoint As Point3d
     End Class
 
     Public Class Line
         Inherits Curve
         Friend pStart, pEnd As Point3d
-        Public Sub New()
-        End Sub
         Public Sub New(pointer1 As Point3d, pointer2 As Point3d)
             pStart = pointer1 : pEnd = pointer2
         End Sub
@@ -139,17 +114,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return pStart
             End Get
         End Property
-        Public Overrides ReadOnly Property EndPoint As Point3d
-            Get
-                Return pEnd
-            End Get
-        End Property
-        Public Sub SetStartPoint(p As Point3d)
-            Touch() : pStart = p
-        End Sub
-        Public Sub SetEndPoint(p As Point3d)
-            Touch() : pEnd = p
-        End Sub
         Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
             Return {pStart, pEnd}
         End Function
@@ -167,44 +131,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overrides Function GetRXClass() As RXClass
             Return New RXClass("AcDbPolyline", "LWPOLYLINE")
         End Function
-        Public Sub AddVertexAt(index As Integer, pt As Point2d, bulge As Double, startWidth As Double, endWidth As Double)
-            Touch() : pVertices.Insert(index, pt)
-        End Sub
-        Public ReadOnly Property NumberOfVertices As Integer
-            Get
-                Return pVertices.Count
-            End Get
-        End Property
-        Public Function GetPoint2dAt(index As Integer) As Point2d
-            Return pVertices(index)
-        End Function
         Public Function GetPoint3dAt(index As Integer) As Point3d
             Return New Point3d(pVertices(index).X, pVertices(index).Y, pElevation)
         End Function
-        Public Property Closed As Boolean
-            Get
-                Return pClosed
-            End Get
-            Set(value As Boolean)
-                Touch() : pClosed = value
-            End Set
-        End Property
-        Public Property Elevation As Double
-            Get
-                Return pElevation
-            End Get
-            Set(value As Double)
-                Touch() : pElevation = value
-            End Set
-        End Property
         Public Overrides ReadOnly Property StartPoint As Point3d
             Get
                 Return GetPoint3dAt(0)
-            End Get
-        End Property
-        Public Overrides ReadOnly Property EndPoint As Point3d
-            Get
-                Return If(pClosed, GetPoint3dAt(0), GetPoint3dAt(pVertices.Count - 1))
             End Get
         End Property
         Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
@@ -224,38 +156,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits Curve
         Friend pCenter As Point3d
         Friend pRadius As Double
-        Public Sub New()
-        End Sub
         Public Sub New(center As Point3d, normal As Vector3d, radius As Double)
             pCenter = center : pRadius = radius
         End Sub
         Friend Overrides Function GetRXClass() As RXClass
             Return New RXClass("AcDbCircle", "CIRCLE")
         End Function
-        Public Property Center As Point3d
-            Get
-                Return pCenter
-            End Get
-            Set(value As Point3d)
-                Touch() : pCenter = value
-            End Set
-        End Property
-        Public Property Radius As Double
-            Get
-                Return pRadius
-            End Get
-            Set(value As Double)
-                Touch() : pRadius = value
-            End Set
-        End Property
         Public Overrides ReadOnly Property StartPoint As Point3d
             Get
                 Return New Point3d(pCenter.X + pRadius, pCenter.Y, pCenter.Z)
-            End Get
-        End Property
-        Public Overrides ReadOnly Property EndPoint As Point3d
-            Get
-                Return StartPoint
             End Get
         End Property
         Friend Overrides Function ExtentsOrNothing(m As Matrix3d) As Extents3d?
@@ -341,45 +250,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Touch() : pWidthFactor = value
             End Set
         End Property
-        Public Property Rotation As Double
-            Get
-                Return pRotation
-            End Get
-            Set(value As Double)
-                Touch() : pRotation = value
-            End Set
-        End Property
-        Public Property HorizontalMode As TextHorizontalMode
-            Get
-                Return pHMode
-            End Get
-            Set(value As TextHorizontalMode)
-                Touch() : pHMode = value
-            End Set
-        End Property
-        Public Property VerticalMode As TextVerticalMode
-            Get
-                Return pVMode
-            End Get
-            Set(value As TextVerticalMode)
-                Touch() : pVMode = value
-            End Set
-        End Property
         Public ReadOnly Property IsDefaultAlignment As Boolean
             Get
                 Return pHMode = TextHorizontalMode.TextLeft AndAlso pVMode = TextVerticalMode.TextBase
             End Get
-        End Property
-        Public Property TextStyleId As ObjectId
-            Get
-                Dim d As Database = If(Database, HostApplicationServices.WorkingDatabase)
-                If d Is Nothing Then Return ObjectId.Null
-                Dim t As TextStyleTable = d.Table(Of TextStyleTable)(d.TextStyleTableId)
-                Return If(t.Has(pStyle), t(pStyle), ObjectId.Null)
-            End Get
-            Set(value As ObjectId)
-                Touch() : pStyle = CType(value.E.Obj, TextStyleTableRecord).Name
-            End Set
         End Property
         Friend ReadOnly Property TextWidth As Double
             Get
@@ -445,14 +319,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Touch() : pTag = value
             End Set
         End Property
-        Public Property Prompt As String
-            Get
-                Return pPrompt
-            End Get
-            Set(value As String)
-                Touch() : pPrompt = value
-            End Set
-        End Property
         Public Property Invisible As Boolean
             Get
                 Return pInvisible
@@ -467,30 +333,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
             Set(value As Boolean)
                 Touch() : pConstant = value
-            End Set
-        End Property
-        Public Property Preset As Boolean
-            Get
-                Return pPreset
-            End Get
-            Set(value As Boolean)
-                Touch() : pPreset = value
-            End Set
-        End Property
-        Public Property Verifiable As Boolean
-            Get
-                Return pVerifiable
-            End Get
-            Set(value As Boolean)
-                Touch() : pVerifiable = value
-            End Set
-        End Property
-        Public Property LockPositionInBlock As Boolean
-            Get
-                Return pLockPosition
-            End Get
-            Set(value As Boolean)
-                Touch() : pLockPosition = value
             End Set
         End Property
     End Class
@@ -516,19 +358,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
             Set(value As Boolean)
                 Touch() : pInvisible = value
-            End Set
-        End Property
-        Public ReadOnly Property IsConstant As Boolean
-            Get
-                Return pConstant
-            End Get
-        End Property
-        Public Property LockPositionInBlock As Boolean
-            Get
-                Return pLockPosition
-            End Get
-            Set(value As Boolean)
-                Touch() : pLockPosition = value
             End Set
         End Property
         ''' <summary>Takes tag, text, modes and text properties of the definition, placed by the block transform.</summary>
@@ -568,11 +397,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return Ids.Count
             End Get
         End Property
-        Default Public ReadOnly Property Item(index As Integer) As ObjectId
-            Get
-                Return Ids(index)
-            End Get
-        End Property
         Private Function Ids() As List(Of ObjectId)
             Return kOwner.pAttribs.Where(Function(i) i.IsValid).ToList
         End Function
@@ -595,8 +419,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend pAttribs As New List(Of ObjectId)
         Public Sub New(position As Point3d, blockTableRecord As ObjectId)
             pPosition = position : pBlock = blockTableRecord
-        End Sub
-        Private Sub New()
         End Sub
         Friend Overrides Function GetRXClass() As RXClass
             Return New RXClass("AcDbBlockReference", "INSERT")
@@ -653,11 +475,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Set(value As Scale3d)
                 Touch() : pScale = value
             End Set
-        End Property
-        Public ReadOnly Property Normal As Vector3d
-            Get
-                Return Vector3d.ZAxis
-            End Get
         End Property
         Public ReadOnly Property AttributeCollection As AttributeCollection
             Get

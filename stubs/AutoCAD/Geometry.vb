@@ -8,9 +8,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Sub New(x As Double, y As Double, z As Double)
             px = x : py = y : pz = z
         End Sub
-        Public Sub New(xyz As Double())
-            px = xyz(0) : py = xyz(1) : If xyz.Length > 2 Then pz = xyz(2)
-        End Sub
         Public ReadOnly Property X As Double
             Get
                 Return px
@@ -34,21 +31,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function DistanceTo(p As Point3d) As Double
             Return Math.Sqrt((p.X - px) ^ 2 + (p.Y - py) ^ 2 + (p.Z - pz) ^ 2)
         End Function
-        Public Function GetVectorTo(p As Point3d) As Vector3d
-            Return New Vector3d(p.X - px, p.Y - py, p.Z - pz)
-        End Function
-        Public Function Add(v As Vector3d) As Point3d
-            Return New Point3d(px + v.X, py + v.Y, pz + v.Z)
-        End Function
-        Public Function Subtract(v As Vector3d) As Point3d
-            Return New Point3d(px - v.X, py - v.Y, pz - v.Z)
-        End Function
-        Public Function TransformBy(m As Matrix3d) As Point3d
-            Return m.Apply(Me)
-        End Function
-        Public Function RotateBy(angle As Double, axis As Vector3d, center As Point3d) As Point3d
-            Return Matrix3d.Rotation(angle, axis, center).Apply(Me)
-        End Function
         Public Function ToArray() As Double()
             Return New Double() {px, py, pz}
         End Function
@@ -58,18 +40,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function IsEqualTo(p As Point3d) As Boolean
             Return DistanceTo(p) < 0.0000000001
         End Function
-        Public Function IsEqualTo(p As Point3d, tol As Tolerance) As Boolean
-            Return DistanceTo(p) <= tol.EqualPoint
-        End Function
-        Public Shared Operator +(p As Point3d, v As Vector3d) As Point3d
-            Return p.Add(v)
-        End Operator
-        Public Shared Operator -(p As Point3d, v As Vector3d) As Point3d
-            Return p.Subtract(v)
-        End Operator
-        Public Shared Operator -(a As Point3d, b As Point3d) As Vector3d
-            Return b.GetVectorTo(a)
-        End Operator
         Public Shared Operator =(a As Point3d, b As Point3d) As Boolean
             Return a.IsEqualTo(b)
         End Operator
@@ -99,23 +69,9 @@ Namespace Autodesk.AutoCAD.Geometry
                 Return py
             End Get
         End Property
-        Public Function GetDistanceTo(p As Point2d) As Double
-            Return Math.Sqrt((p.X - px) ^ 2 + (p.Y - py) ^ 2)
-        End Function
-        Public Function ToArray() As Double()
-            Return New Double() {px, py}
-        End Function
         Public Overrides Function ToString() As String
             Return "(" & Point3d.Num(px) & "," & Point3d.Num(py) & ")"
         End Function
-    End Structure
-
-    Public Structure Tolerance
-        Public ReadOnly EqualPoint As Double
-        Public ReadOnly EqualVector As Double
-        Public Sub New(equalVector As Double, equalPoint As Double)
-            Me.EqualVector = equalVector : Me.EqualPoint = equalPoint
-        End Sub
     End Structure
 
     Public Structure Vector3d
@@ -163,47 +119,12 @@ Namespace Autodesk.AutoCAD.Geometry
             If l = 0 Then Return Me
             Return New Vector3d(px / l, py / l, pz / l)
         End Function
-        Public Function DotProduct(v As Vector3d) As Double
-            Return px * v.X + py * v.Y + pz * v.Z
-        End Function
         Public Function CrossProduct(v As Vector3d) As Vector3d
             Return New Vector3d(py * v.Z - pz * v.Y, pz * v.X - px * v.Z, px * v.Y - py * v.X)
-        End Function
-        Public Function GetAngleTo(v As Vector3d) As Double
-            Dim l As Double = Length * v.Length
-            If l = 0 Then Return 0
-            Return Math.Acos(Math.Max(-1, Math.Min(1, DotProduct(v) / l)))
-        End Function
-        ''' <summary>Angle from this vector to v, counter-clockwise about referenceVector (0 .. 2 pi).</summary>
-        Public Function GetAngleTo(v As Vector3d, referenceVector As Vector3d) As Double
-            Dim a As Double = GetAngleTo(v)
-            If CrossProduct(v).DotProduct(referenceVector) < 0 Then a = 2 * Math.PI - a
-            Return a
         End Function
         Public Function Negate() As Vector3d
             Return New Vector3d(-px, -py, -pz)
         End Function
-        Public Function TransformBy(m As Matrix3d) As Vector3d
-            Return m.ApplyVector(Me)
-        End Function
-        Public Function RotateBy(angle As Double, axis As Vector3d) As Vector3d
-            Return Matrix3d.Rotation(angle, axis, Point3d.Origin).ApplyVector(Me)
-        End Function
-        Public Function ToArray() As Double()
-            Return New Double() {px, py, pz}
-        End Function
-        Public Shared Operator +(a As Vector3d, b As Vector3d) As Vector3d
-            Return New Vector3d(a.X + b.X, a.Y + b.Y, a.Z + b.Z)
-        End Operator
-        Public Shared Operator -(a As Vector3d, b As Vector3d) As Vector3d
-            Return New Vector3d(a.X - b.X, a.Y - b.Y, a.Z - b.Z)
-        End Operator
-        Public Shared Operator *(a As Vector3d, f As Double) As Vector3d
-            Return New Vector3d(a.X * f, a.Y * f, a.Z * f)
-        End Operator
-        Public Shared Operator *(f As Double, a As Vector3d) As Vector3d
-            Return a * f
-        End Operator
         Public Overrides Function ToString() As String
             Return "(" & Point3d.Num(px) & "," & Point3d.Num(py) & "," & Point3d.Num(pz) & ")"
         End Function
@@ -232,9 +153,6 @@ Namespace Autodesk.AutoCAD.Geometry
                 Return pz
             End Get
         End Property
-        Public Function ToArray() As Double()
-            Return New Double() {px, py, pz}
-        End Function
         Public Overrides Function ToString() As String
             Return "(" & Point3d.Num(px) & "," & Point3d.Num(py) & "," & Point3d.Num(pz) & ")"
         End Function
@@ -256,11 +174,6 @@ Namespace Autodesk.AutoCAD.Geometry
                 Return m
             End Get
         End Property
-        Default Public ReadOnly Property Item(row As Integer, column As Integer) As Double
-            Get
-                Return A(row, column)
-            End Get
-        End Property
         Public Shared ReadOnly Property Identity As Matrix3d
             Get
                 Return New Matrix3d(New Double() {1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1})
@@ -268,9 +181,6 @@ Namespace Autodesk.AutoCAD.Geometry
         End Property
         Public Shared Function Displacement(v As Vector3d) As Matrix3d
             Return New Matrix3d(New Double() {1, 0, 0, v.X, 0, 1, 0, v.Y, 0, 0, 1, v.Z, 0, 0, 0, 1})
-        End Function
-        Public Shared Function Scaling(factor As Double, center As Point3d) As Matrix3d
-            Return New Matrix3d(New Double() {factor, 0, 0, center.X * (1 - factor), 0, factor, 0, center.Y * (1 - factor), 0, 0, factor, center.Z * (1 - factor), 0, 0, 0, 1})
         End Function
         Friend Shared Function Scaling(s As Scale3d) As Matrix3d
             Return New Matrix3d(New Double() {s.X, 0, 0, 0, 0, s.Y, 0, 0, 0, 0, s.Z, 0, 0, 0, 0, 1})
@@ -298,20 +208,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Next
             Return New Matrix3d(r)
         End Operator
-        Public Shared Operator *(a As Matrix3d, p As Point3d) As Point3d
-            Return a.Apply(p)
-        End Operator
-        Public Function PostMultiplyBy(right As Matrix3d) As Matrix3d
-            Return Me * right
-        End Function
-        Public Function PreMultiplyBy(left As Matrix3d) As Matrix3d
-            Return left * Me
-        End Function
-        Public ReadOnly Property Translation As Vector3d
-            Get
-                Return New Vector3d(A(0, 3), A(1, 3), A(2, 3))
-            End Get
-        End Property
         Public Function Inverse() As Matrix3d
             ' Gauss-Jordan on the 4x4 matrix.
             Dim w(3, 7) As Double
@@ -409,9 +305,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Private ReadOnly items As New List(Of Point3d)
         Public Sub New()
         End Sub
-        Public Sub New(points As Point3d())
-            items.AddRange(points)
-        End Sub
         Public Function Add(p As Point3d) As Integer
             items.Add(p) : Return items.Count - 1
         End Function
@@ -422,11 +315,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Set(value As Point3d)
                 items(index) = value
             End Set
-        End Property
-        Public ReadOnly Property Count As Integer
-            Get
-                Return items.Count
-            End Get
         End Property
         Public Sub Clear()
             items.Clear()

@@ -16,16 +16,9 @@ Namespace Autodesk.AutoCAD.Runtime
     Public Class CommandMethodAttribute
         Inherits Attribute
         Public ReadOnly Property GlobalName As String
-        Public ReadOnly Property GroupName As String
         Public ReadOnly Property Flags As CommandFlags
         Public Sub New(globalName As String)
             Me.GlobalName = globalName
-        End Sub
-        Public Sub New(globalName As String, flags As CommandFlags)
-            Me.GlobalName = globalName : Me.Flags = flags
-        End Sub
-        Public Sub New(groupName As String, globalName As String, flags As CommandFlags)
-            Me.GroupName = groupName : Me.GlobalName = globalName : Me.Flags = flags
         End Sub
     End Class
 
@@ -92,10 +85,6 @@ Namespace Autodesk.AutoCAD.Runtime
         Friend Sub New(name As String, dxfName As String)
             Me.Name = name : Me.DxfName = dxfName
         End Sub
-        Public Shared Function GetClass(t As Type) As RXClass
-            Dim o As DatabaseServices.DBObject = CType(Activator.CreateInstance(t, True), DatabaseServices.DBObject)
-            Return o.GetRXClass
-        End Function
         Public Overrides Function ToString() As String
             Return Name
         End Function

@@ -61,9 +61,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function Has(key As String) As Boolean
             Return Not Find(key).IsNull
         End Function
-        Public Function Has(id As ObjectId) As Boolean
-            Return pRecords.Contains(id) AndAlso Not id.IsErased
-        End Function
         Public Function Add(value As SymbolTableRecord) As ObjectId
             If kEntry Is Nothing Then Throw New Runtime.Exception(ErrorStatus.NoDatabase)
             If String.IsNullOrEmpty(value.Name) Then Throw New Runtime.Exception(ErrorStatus.InvalidInput, "record without name")
@@ -89,11 +86,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Touch()
                 pName = value
             End Set
-        End Property
-        Public ReadOnly Property IsDependent As Boolean
-            Get
-                Return False
-            End Get
         End Property
     End Class
 
@@ -159,7 +151,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend pLinetype As String = "Continuous"
         Friend pOff, pFrozen, pLocked As Boolean
         Friend pPlottable As Boolean = True
-        Friend pDescription As String = ""
         Friend pLineWeight As LineWeight = LineWeight.ByLineWeightDefault
         Friend pTransparency As New Colors.Transparency(255)
         Friend Overrides Function GetRXClass() As RXClass
@@ -208,14 +199,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Touch() : pOff = value
             End Set
         End Property
-        Public Property IsFrozen As Boolean
-            Get
-                Return pFrozen
-            End Get
-            Set(value As Boolean)
-                Touch() : pFrozen = value
-            End Set
-        End Property
         Public Property IsLocked As Boolean
             Get
                 Return pLocked
@@ -230,14 +213,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
             Set(value As Boolean)
                 Touch() : pPlottable = value
-            End Set
-        End Property
-        Public Property Description As String
-            Get
-                Return pDescription
-            End Get
-            Set(value As String)
-                Touch() : pDescription = value
             End Set
         End Property
     End Class
@@ -276,11 +251,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return False
             End Get
         End Property
-        Public ReadOnly Property IsFromOverlayReference As Boolean
-            Get
-                Return False
-            End Get
-        End Property
         Public ReadOnly Property IsDynamicBlock As Boolean
             Get
                 Return False
@@ -288,14 +258,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
         Public ReadOnly Property IsAProxy As Boolean
             Get
-                Return False
-            End Get
-        End Property
-        Public ReadOnly Property HasAttributeDefinitions As Boolean
-            Get
-                For Each id As ObjectId In Me
-                    If TypeOf id.E.Obj Is AttributeDefinition Then Return True
-                Next
                 Return False
             End Get
         End Property
@@ -310,14 +272,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return pEntities.Where(Function(id) id.IsValid AndAlso Not id.IsErased).ToList.GetEnumerator
-        End Function
-        Public Function GetBlockReferenceIds(directOnly As Boolean, forceValidity As Boolean) As ObjectIdCollection
-            Dim res As New ObjectIdCollection
-            For Each e As IdEntry In kEntry.Db.Objects.Values
-                Dim br As BlockReference = TryCast(e.Obj, BlockReference)
-                If br IsNot Nothing AndAlso Not br.IsErased AndAlso br.pBlock = ObjectId Then res.Add(br.ObjectId)
-            Next
-            Return res
         End Function
         ''' <summary>The ACAD_SORTENTS table in this record's extension dictionary (made when missing).</summary>
         Public ReadOnly Property DrawOrderTableId As ObjectId
@@ -364,17 +318,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If i >= 0 Then pEntries(i) = New DBDictionaryEntry(searchKey, id) Else pEntries.Add(New DBDictionaryEntry(searchKey, id))
             Return id
         End Function
-        Public Sub Remove(key As String)
-            Dim i As Integer = IndexOf(key)
-            If i < 0 Then Throw New Runtime.Exception(ErrorStatus.KeyNotFound, key)
-            Touch()
-            pEntries.RemoveAt(i)
-        End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return pEntries.Where(Function(e) Not e.Value.IsErased).Count
-            End Get
-        End Property
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return pEntries.Where(Function(e) Not e.Value.IsErased).ToList.GetEnumerator
         End Function
