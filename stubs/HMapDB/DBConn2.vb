@@ -122,32 +122,28 @@ Namespace TORTERIO.HMap.HMapDB
             Return Cmd.ExecuteReader()
         End Function
 
-        ' The kept connection of the type, opened if closed; throws when there is none.
-        Private Shared Function getOpenConn(ByVal DbConnType As Integer) As DbConnection
-            Dim Conn As DbConnection
+        ' The kept connection of the type, Nothing when there is none.
+        Private Shared Function getConn(ByVal DbConnType As Integer) As DbConnection
             Select Case DbConnType
                 Case 1
-                    Conn = DBConnOraOBJ
+                    Return DBConnOraOBJ
                 Case 2
-                    Conn = DbConnOleOBJ
+                    Return DbConnOleOBJ
                 Case Else
-                    Conn = DBConnMsSqlOBJ
+                    Return DBConnMsSqlOBJ
             End Select
+        End Function
+
+        ' The kept connection of the type, opened if closed; throws when there is none.
+        Private Shared Function getOpenConn(ByVal DbConnType As Integer) As DbConnection
+            Dim Conn As DbConnection = getConn(DbConnType)
             If Conn Is Nothing Then Throw New InvalidOperationException("Keine Verbindung zur Datenbank, bitte vorher einloggen")
             If Conn.State <> ConnectionState.Open Then Conn.Open()
             Return Conn
         End Function
 
         Private Shared Sub closeConn(ByVal DbConnType As Integer, ByVal doDispose As Boolean)
-            Dim Conn As DbConnection
-            Select Case DbConnType
-                Case 1
-                    Conn = DBConnOraOBJ
-                Case 2
-                    Conn = DbConnOleOBJ
-                Case Else
-                    Conn = DBConnMsSqlOBJ
-            End Select
+            Dim Conn As DbConnection = getConn(DbConnType)
             If Conn Is Nothing Then Exit Sub
             Conn.Close()
             If doDispose Then
