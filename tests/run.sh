@@ -6,13 +6,13 @@ cd "$(dirname "$0")/.."
 dotnet build tests/HMapVerkDB2Tests.vbproj -nologo -v q
 dotnet build stubs/AcadHost/AcadHost.vbproj -nologo -v q
 bash stubs/mariadb/mariadb-standin.sh
-if [ -z "$DISPLAY" ]; then
-    # Xvfb takes the first free display and writes its number once it accepts connections.
-    DISPFILE=$(mktemp)
-    Xvfb -displayfd 3 -screen 0 1280x1024x24 3>"$DISPFILE" >/dev/null 2>&1 &
-    for i in $(seq 100); do [ -s "$DISPFILE" ] && break; sleep 0.2; done
-    export DISPLAY=":$(head -1 "$DISPFILE")"
-fi
+# Xvfb takes the first free display and writes its number once it accepts connections.
+DISPFILE=$(mktemp)
+Xvfb -displayfd 3 -screen 0 1280x1024x24 3>"$DISPFILE" >/dev/null 2>&1 &
+XVFB=$!
+trap 'kill $XVFB 2>/dev/null' EXIT
+for i in $(seq 100); do [ -s "$DISPFILE" ] && break; sleep 0.2; done
+export DISPLAY=":$(head -1 "$DISPFILE")"
 export MONO_IOMAP=all USERNAME="${USERNAME:-$(whoami)}" XDG_DATA_HOME="$(mktemp -d)"
 RUNNER="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 set +e
