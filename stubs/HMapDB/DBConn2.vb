@@ -52,17 +52,7 @@ Namespace TORTERIO.HMap.HMapDB
                 If Conn IsNot Nothing Then Conn.Dispose()
                 Return ex
             End Try
-            Select Case DbConnType
-                Case 1
-                    DBConnOraOBJ = Conn
-                    DbConnOraStr = ConnStr
-                Case 2
-                    DbConnOleOBJ = Conn
-                    DBConnOleStr = ConnStr
-                Case Else
-                    DBConnMsSqlOBJ = Conn
-                    DBConnMsSqlStr = ConnStr
-            End Select
+            setConn(DbConnType, Conn, ConnStr)
             Return Nothing
         End Function
 
@@ -148,18 +138,23 @@ Namespace TORTERIO.HMap.HMapDB
             Conn.Close()
             If doDispose Then
                 Conn.Dispose()
-                Select Case DbConnType
-                    Case 1
-                        DBConnOraOBJ = Nothing
-                        DbConnOraStr = ""
-                    Case 2
-                        DbConnOleOBJ = Nothing
-                        DBConnOleStr = ""
-                    Case Else
-                        DBConnMsSqlOBJ = Nothing
-                        DBConnMsSqlStr = ""
-                End Select
+                setConn(DbConnType, Nothing, "")
             End If
+        End Sub
+
+        ' Keeps the connection of the type and its configured string.
+        Private Shared Sub setConn(ByVal DbConnType As Integer, ByVal Conn As DbConnection, ByVal ConnStr As String)
+            Select Case DbConnType
+                Case 1
+                    DBConnOraOBJ = Conn
+                    DbConnOraStr = ConnStr
+                Case 2
+                    DbConnOleOBJ = DirectCast(Conn, OleDb.OleDbConnection)
+                    DBConnOleStr = ConnStr
+                Case Else
+                    DBConnMsSqlOBJ = DirectCast(Conn, SqlClient.SqlConnection)
+                    DBConnMsSqlStr = ConnStr
+            End Select
         End Sub
     End Class
 End Namespace
