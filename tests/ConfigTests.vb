@@ -30,7 +30,28 @@ Public Class ConfigTests
         Reset()
         Run(Nothing)
         Assert.True(VerkehrObjFunctions.isVerkehrBlock("vt_vz_mast_sw"))
+        ' Found although its file name ends in ".dwg", not ".DWG".
         Assert.True(VerkehrObjFunctions.isVerkehrBlock("VT_VZ_VERWEISLINIE"))
         Assert.False(VerkehrObjFunctions.isVerkehrBlock("VT_VZ_1"))
+    End Sub
+
+    <Fact>
+    Public Sub SettingsLeftAtTheirDefaultSurviveARestart()
+        ' Two starts of the host program with one settings folder; only the first sets anything,
+        ' the layer filters stay at their defaults.
+        Dim Settings As String = Path.Combine(WorkDir, "restart-settings")
+        Dim RepoDir As String = Path.GetFullPath(Path.Combine(DataDir, "..", "..", "..", ".."))
+        For Each Lines As String In {"HMAPVERKCONFIG" & vbLf & "DirectoryUserVZ" & vbLf & Path.Combine(DataDir, "symbols") & vbLf, ""}
+            Dim Info As New ProcessStartInfo("mono", """" & Path.Combine(RepoDir, "stubs", "AcadHost", "bin", "Debug", "AcadHost.exe") & """ """ &
+                GetType(HMapVerkDB2Start).Assembly.Location & """ """ & Path.Combine(DataDir, "drawings", "mast.dwg") & """") With {
+                .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+            Info.EnvironmentVariables("XDG_DATA_HOME") = Settings
+            Using Host As Process = Process.Start(Info)
+                Host.StandardInput.Write(Lines & "HMAPVERKLAYERCHECK" & vbLf & "ALL" & vbLf & "QUIT" & vbLf)
+                Host.StandardInput.Close()
+                Assert.Contains("Fehlerhafte Layer: (Mast/Betr/Vz): 0/0/0", Host.StandardOutput.ReadToEnd)
+                Host.WaitForExit()
+            End Using
+        Next
     End Sub
 End Class

@@ -110,14 +110,14 @@ Namespace AcadStandIn
             Catch ex As ReflectionTypeLoadException
                 types = ex.Types.Where(Function(t) t IsNot Nothing).ToArray
             End Try
-            ' Mono's settings provider saves a setting that was never read as an empty value; every
-            ' setting of the plug-in is read once so that a Save keeps the others as they are.
+            ' Mono's settings provider saves a setting still at its default as an empty value; every
+            ' setting of the plug-in is assigned its own value once so that a Save writes the real values.
             For Each t As Type In types.Where(Function(x) GetType(System.Configuration.ApplicationSettingsBase).IsAssignableFrom(x) AndAlso Not x.IsAbstract)
                 Dim settingsProp As PropertyInfo = t.GetProperty("Default", BindingFlags.Public Or BindingFlags.Static)
                 If settingsProp Is Nothing Then Continue For
                 Dim settings As System.Configuration.ApplicationSettingsBase = CType(settingsProp.GetValue(Nothing), System.Configuration.ApplicationSettingsBase)
                 For Each p As System.Configuration.SettingsProperty In settings.Properties
-                    Dim unused As Object = settings(p.Name)
+                    settings(p.Name) = settings(p.Name)
                 Next
             Next
             Dim apps As New List(Of IExtensionApplication)
