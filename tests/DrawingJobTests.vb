@@ -120,18 +120,20 @@ Public Class DrawingJobTests
     <Fact>
     Public Sub MarkingBecomesABlockFileIsSavedAndDrawnBack()
         Reset()
-        Run("marking.dwg", "HMAPVERKBMTOBLOCK", "A1")
-        Assert.True(File.Exists(Path.Combine(WorkDir, "markings", "B0000001.dwg")))
-        ' Both parts of the marking are replaced by the block.
+        Run("marking.dwg", "HMAPVERKBMTOBLOCK", "A1", "HMAPVERKBMTOBLOCK", "A3")
+        ' Each marking gets the next file name, found without regard to case, with its own lines.
+        Assert.Contains("points=200,200", File.ReadAllText(Path.Combine(WorkDir, "markings", "B0000001.dwg")))
+        Assert.Contains("points=300,300", File.ReadAllText(Path.Combine(WorkDir, "markings", "B0000002.dwg")))
+        ' Both parts of each marking are replaced by its block.
         Using TrAct As Transaction = Doc.Database.TransactionManager.StartTransaction
             Dim Bt As BlockTable = DirectCast(TrAct.GetObject(Doc.Database.BlockTableId, OpenMode.ForRead), BlockTable)
-            Assert.Single(DirectCast(TrAct.GetObject(Bt(BlockTableRecord.ModelSpace), OpenMode.ForRead), BlockTableRecord).Cast(Of ObjectId))
+            Assert.Equal(2, DirectCast(TrAct.GetObject(Bt(BlockTableRecord.ModelSpace), OpenMode.ForRead), BlockTableRecord).Cast(Of ObjectId).Count)
         End Using
-        Assert.Equal("B0000001", Names)
+        Assert.Equal("B0000001,B0000002", Names)
         Using Driver = LoginDriver()
-            Assert.Contains("Gespeichert (Mast/Betr/Vz/Bm): 0/0/0/1", Run(Nothing, "HMAPVERKLOGIN", "HMAPVERKSAVETODB", "ALL"))
+            Assert.Contains("Gespeichert (Mast/Betr/Vz/Bm): 0/0/0/2", Run(Nothing, "HMAPVERKLOGIN", "HMAPVERKSAVETODB", "ALL"))
         End Using
-        Assert.Equal("B0000001:B0000001", Column("SELECT CONCAT(VS_ID, CONCAT(':', VS_SymbolName2D)) FROM T_VERKEHRSYMB"))
+        Assert.Equal("B0000001:B0000001|B0000002:B0000002", Column("SELECT CONCAT(VS_ID, CONCAT(':', VS_SymbolName2D)) FROM T_VERKEHRSYMB ORDER BY VS_ID"))
         Using Driver = LoginDriver()
             Run("empty.dwg", "HMAPVERKLOGIN", "HMAPVERKGETFROMDB", "190,190", "220,220")
         End Using

@@ -13,7 +13,7 @@ XVFB=$!
 trap 'kill $XVFB 2>/dev/null' EXIT
 for i in $(seq 100); do [ -s "$DISPFILE" ] && break; sleep 0.2; done
 export DISPLAY=":$(head -1 "$DISPFILE")"
-export MONO_IOMAP=all USERNAME="${USERNAME:-$(whoami)}" XDG_DATA_HOME="$(mktemp -d)"
+export USERNAME="${USERNAME:-$(whoami)}" XDG_DATA_HOME="$(mktemp -d)"
 RUNNER="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 set +e
 mono "$RUNNER" tests/bin/Debug/HMapVerkDB2Tests.dll -parallel none -noshadow | tee "$XDG_DATA_HOME/out.txt"
