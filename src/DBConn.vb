@@ -873,7 +873,7 @@ Public Class DBConn
                                             Dim tmpEnt As Autodesk.AutoCAD.DatabaseServices.Entity = TestVz
                                             Dim TestVkObj As VerkehrObj_Base = VerkehrObj_Base.getVerkehrObj_from_AcadEnt(TrAct, tmpEnt)
                                             If TestVkObj.ID <> "" AndAlso Not DbIDColl.Contains(TestVkObj.ID) Then
-                                                DbIDColl.Add(TestVkObj.ID)
+                                                DbIDColl.Add(TestVkObj.ID, TestVkObj.ID)
                                                 TestVz.Erase()
                                             End If
                                         End If
@@ -894,7 +894,7 @@ Public Class DBConn
                                             Dim tmpEnt As Autodesk.AutoCAD.DatabaseServices.Entity = TestVz
                                             Dim TestVkObj As VerkehrObj_Base = VerkehrObj_Base.getVerkehrObj_from_AcadEnt(TrAct, tmpEnt)
                                             If TestVkObj.ID <> "" AndAlso Not DbIDColl.Contains(TestVkObj.ID) Then
-                                                DbIDColl.Add(TestVkObj.ID)
+                                                DbIDColl.Add(TestVkObj.ID, TestVkObj.ID)
                                                 TestVz.Erase()
                                             End If
                                         End If
@@ -915,7 +915,7 @@ Public Class DBConn
                                             Dim tmpEnt As Autodesk.AutoCAD.DatabaseServices.Entity = TestVz
                                             Dim TestVkObj As VerkehrObj_Base = VerkehrObj_Base.getVerkehrObj_from_AcadEnt(TrAct, tmpEnt)
                                             If TestVkObj.ID <> "" AndAlso Not DbIDColl.Contains(TestVkObj.ID) Then
-                                                DbIDColl.Add(TestVkObj.ID)
+                                                DbIDColl.Add(TestVkObj.ID, TestVkObj.ID)
                                                 TestVz.Erase()
                                             End If
                                         End If
@@ -1377,7 +1377,7 @@ Public Class DBConn
                 ' keine Bodenmarkierung vorhanden, fertig
             End If
         Catch ex As Exception
-            ' Fehler
+            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler bei Speicherung der Bodenmarkierung", "TORTERIO.HMap.HMapVerkDB2.DBConn.saveToDb_BODENMARKIERUNG", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Fehler)
         End Try
         Return RetValue
     End Function
@@ -1498,7 +1498,7 @@ Public Class DBConn
                                       ByRef GroupObj As VerkehrObj_VZ, _
                                       ByVal SaveDate As String) As Boolean
         '
-        Dim RetValue As Boolean = False
+        Dim RetValue As Boolean = True
         '
         Dim SaveID As String = GroupObj.ID.Trim
         If SaveID.Length = 0 OrElse Not SaveID.StartsWith(BetrObj.ID) OrElse Not existsInDb(SaveID, True) Then
@@ -1868,7 +1868,7 @@ Public Class DBConn
                         Case 3
                             Dim DeleteSql As String = ""
                             DeleteSql = ""
-                            DeleteSql &= "DELETE * FROM " & TabName_VerkehrSymb
+                            DeleteSql &= "DELETE FROM " & TabName_VerkehrSymb
                             DeleteSql &= "       WHERE VS_ID like '" & getTextToSqlStr(ID) & DBWildChar & "'"
                             Call HMapDB.DBConn2.executeCommand(pDbConnType, DeleteSql, False)
                     End Select
@@ -1974,7 +1974,7 @@ Public Class DBConn
                         Case 3
                             Dim DeleteSql As String = ""
                             DeleteSql = ""
-                            DeleteSql &= "DELETE * FROM " & TabName_VerkehrSymb
+                            DeleteSql &= "DELETE FROM " & TabName_VerkehrSymb
                             DeleteSql &= "       WHERE VS_ID like '" & getTextToSqlStr(ID) & DBWildChar & "'" & getFilterStr_ENDDATEempty()
                             Call HMapDB.DBConn2.executeCommand(pDbConnType, DeleteSql, False)
                     End Select

@@ -23,7 +23,7 @@ Public Class F_VerkDbLogin
             Dim zReturnValue As Boolean = True
             Dim zErrMsg As String = ""
             If zReturnValue = True AndAlso TXT_HMapVerkDB_UserName.Text.Length > 0 Then zReturnValue = True Else zReturnValue = False : zErrMsg = zErrMsg & "Kein Username angegeben" & vbCrLf
-            If zReturnValue = True AndAlso TXT_DBConnection.Text.Length > 0 Then zReturnValue = True Else zReturnValue = False : zErrMsg = zErrMsg & "Keine Datenbankverbindung angegeben"
+            If TXT_DBConnection.Text.Length = 0 Then zReturnValue = False : zErrMsg = zErrMsg & "Keine Datenbankverbindung angegeben"
             ' Every read of this property shows the message box on failure.
             If zReturnValue = False Then MsgBox(zErrMsg & vbCrLf & "Abbruch", MsgBoxStyle.Critical)
             Return zReturnValue
@@ -32,6 +32,8 @@ Public Class F_VerkDbLogin
 
     Private Sub CMD_Cancel_Click(sender As System.Object, e As System.EventArgs) Handles CMD_Cancel.Click
         DialogIsCancelled = True
+        ' The bound fields wrote their edits into the settings already; they are undone here.
+        My.Settings.Reload()
     End Sub
 
     Private Sub CMD_OK_Click(sender As Object, e As System.EventArgs) Handles CMD_OK.Click

@@ -31,12 +31,12 @@ Public Class VerkehrConfig
 
     Set(ByVal value As String)
       Dim strOldStr As String = value
-      ' The folder is stored before it is checked, so a missing folder still becomes the current
-      ' value for this session; only an existing folder is saved to disk.
-      My.Settings.HMapVerk_DirectoryUserVZ = value
+      ' Only an existing folder is stored and saved; a missing one is rejected with a message
+      ' and the previous folder stays in effect.
       If My.Computer.FileSystem.DirectoryExists(strOldStr) = False Then
         MsgBox("angegebenes Verzeichnis existiert nicht")
       Else
+        My.Settings.HMapVerk_DirectoryUserVZ = value
         My.Settings.Save()
       End If
 
@@ -57,11 +57,11 @@ Public Class VerkehrConfig
 
     Set(ByVal value As String)
       Dim strOldStr As String = value
-      ' As with the sign folder, a missing folder is kept for this session but not saved.
-      My.Settings.HMapVerk_DirectoryBodenmarkierungen = value
+      ' As with the sign folder, a missing folder is rejected and not stored.
       If My.Computer.FileSystem.DirectoryExists(strOldStr) = False Then
         MsgBox("angegebenes Verzeichnis existiert nicht")
       Else
+        My.Settings.HMapVerk_DirectoryBodenmarkierungen = value
         My.Settings.Save()
       End If
     End Set
@@ -80,11 +80,11 @@ Public Class VerkehrConfig
 
     Set(ByVal value As String)
       Dim strOldStr As String = value
-      ' As with the sign folder, a missing folder is kept for this session but not saved.
-      My.Settings.HMapVerk_DirectoryOracleExport = value
+      ' As with the sign folder, a missing folder is rejected and not stored.
       If My.Computer.FileSystem.DirectoryExists(strOldStr) = False Then
         MsgBox("angegebenes Verzeichnis existiert nicht")
       Else
+        My.Settings.HMapVerk_DirectoryOracleExport = value
         My.Settings.Save()
       End If
     End Set

@@ -86,9 +86,9 @@ Public Class VerkehrDef_BlockAttItem
     Public Sub New(ByRef AttRef As AttributeReference, ByVal BlRefScaleFactors As Scale3d)
         pAttTagStr = AttRef.Tag.ToUpper.Trim
         pTextStr = CType(AttRef, DBText).TextString
-        ' Divided by the X scale of the reference to get the unscaled height: height 2.5 at X
-        ' scale 0.5 gives 5. The width factor is kept as is.
-        pTextHeight = CType(AttRef, DBText).Height / BlRefScaleFactors.X
+        ' Divided by the size of the X scale of the reference to get the unscaled height: height
+        ' 2.5 at X scale 0.5 or -0.5 (mirrored) gives 5. The width factor is kept as is.
+        pTextHeight = CType(AttRef, DBText).Height / Math.Abs(BlRefScaleFactors.X)
         pTextWidthFactor = CType(AttRef, DBText).WidthFactor
         pIsVisible = Not AttRef.Invisible
     End Sub

@@ -197,6 +197,8 @@ Public Class VerkehrObjFunctions
 		Try
 			'Block und Layer adaptieren
 			blNameAdapted = BlockNames.Trim
+			' A given list selects every insert: road marking blocks (B0000001) are in no list and
+			' carry no HMapVerkehr XData; getVerkehrObj_from_AcadEnt leaves out the others.
 			If blNameAdapted.Length > 0 Then blNameAdapted = "*"
 			If blNameAdapted.ToUpper.IndexOf(".DWG") >= 0 Then blNameAdapted = blNameAdapted.ToUpper.Replace(".DWG", "")
 			layerNameAdapted = LayerName.Trim
@@ -251,11 +253,11 @@ Public Class VerkehrObjFunctions
 				Next
 			End If
 
-			' Returns Nothing when no object was found. After a swallowed exception the collection
+			' Returns Nothing when no object was found. After a reported exception the collection
 			' is returned as it is, possibly empty, so callers check both Nothing and Count.
 			If retObjCol.Count = 0 Then retObjCol = Nothing
 		Catch ex As Exception
-
+			MessageAdd("Fehler bei Auswahl der Verkehrsobjekte", "TORTERIO.HMap.HMapVerkDB2.VerkehrObjFunctions.getSelectionSet_Verkehr", ex)
 		End Try
 
 		Return retObjCol
@@ -548,11 +550,12 @@ Public Class VerkehrObjFunctions
 				End If
 
 				' One transaction covers all erasures and insertions and is committed only here.
-				' An exception that reaches the Catch discards the whole run. Errors inside the
-				' per-marking Try are only reported and do not prevent the commit.
+				' An exception that reaches the Catch discards the whole run and returns False.
+				' Errors inside the per-marking Try are only reported and do not prevent the commit.
 				TrAct.Commit()
 			Catch ex As Exception
 				MessageAdd("Unbekannter Fehler aufgetreten", "TORTERIO.HMap.HMapVerkDB2.DBConn.getVzFromDB", ex)
+				RetVal = False
 			Finally
 				If TrAct IsNot Nothing Then
 					TrAct.Dispose()
@@ -740,6 +743,7 @@ Public Class VerkehrObjFunctions
 				End If
 			Catch ex As Exception
 				MessageAdd("Unbekannter Fehler aufgetreten", "TORTERIO.HMap.HMapVerkDB2.DBConn.getVzFromDB", ex)
+				RetVal = False
 			Finally
 				If TrAct IsNot Nothing Then
 					TrAct.Dispose()
@@ -1170,7 +1174,7 @@ Public Class VerkehrObjFunctions
 		If UpdateAtt_BLINSLINE Then
 			For Each curAttId As ObjectId In BlRef.AttributeCollection
 				If curAttId.IsValid AndAlso Not curAttId.IsErased Then
-					Dim CurrAttDef As AttributeReference = DirectCast(getObjectByObjectID(TrAct, curAttId, OpenMode.ForRead), AttributeReference)
+					Dim CurrAttDef As AttributeReference = DirectCast(getObjectByObjectID(TrAct, curAttId, OpenMode.ForWrite), AttributeReference)
 					If CurrAttDef IsNot Nothing Then
 						If CurrAttDef.Tag.ToUpper Like "$BLINSLINE_MAST;*" Then
 							CurrAttDef.TextString = "X"

@@ -666,9 +666,9 @@ Public MustInherit Class VerkehrObj_Base
                     'Symbol
                     If isGreySymbol2D() = GreyState.isGrey Then
 
-                        ' Removes every "_SW" occurrence, e.g. "VT_VZ_MASTSICHT_SW" becomes
+                        ' Cuts the "_SW" suffix, e.g. "VT_VZ_MASTSICHT_SW" becomes
                         ' "VT_VZ_MASTSICHT".
-                        Dim Color2DBlName As String = BlockName2D.Replace("_SW", "")
+                        Dim Color2DBlName As String = Left(BlockName2D, BlockName2D.Length - 3)
 
                         'exists blockdef already in drawing?
                         If Not (TORTERIOAcadConn.TORTERIOAcTools.BlockExistsInDocument(TrAct, AcadDoc, Color2DBlName)) Then
@@ -968,7 +968,7 @@ Public MustInherit Class VerkehrObj_Base
 
             End If
 
-        ElseIf Not DbEnt Is Nothing AndAlso TypeOf DbEnt Is BlockReference Then
+        ElseIf VerObj Is Nothing AndAlso Not DbEnt Is Nothing AndAlso TypeOf DbEnt Is BlockReference Then
 
             ' Upper-cased name against an upper-case pattern, so the "VT_BM_" prefix match
             ' ignores case.
@@ -1087,9 +1087,8 @@ Public MustInherit Class VerkehrObj_Base
                 Dim ExtDict As DBDictionary = TrAct.GetObject(ModelSpaceBlTR.ExtensionDictionary, OpenMode.ForRead)
 
                 If Not ExtDict Is Nothing Then
-                    ' GetAt throws when there is no "ACAD_SORTENTS" entry. The catch below
-                    ' logs that as a warning and leaves the draw order unchanged.
-                    Dim SortTable As DrawOrderTable = TrAct.GetObject(ExtDict.GetAt("ACAD_SORTENTS"), OpenMode.ForWrite)
+                    ' DrawOrderTableId makes the "ACAD_SORTENTS" table when the drawing has none yet.
+                    Dim SortTable As DrawOrderTable = TrAct.GetObject(ModelSpaceBlTR.DrawOrderTableId, OpenMode.ForWrite)
                     If Not SortTable Is Nothing Then
                         ' Bottom is applied before top, so an ID in both lists ends up on top.
                         If Not (ObjsToBottom Is Nothing) AndAlso ObjsToBottom.Count > 0 Then SortTable.MoveToBottom(ObjsToBottom)

@@ -406,13 +406,17 @@ Public Class VerkehrObj_BMBase
 
                         ' saveEED writes to GeomObjID, so GeomObjID is pointed at the new block
                         ' reference first.
+                        Dim OrigGeomObjID As ObjectId = Me.GeomObjID
                         Me.GeomObjID = idBMBlockRef  'So könnte das EED gesichert werden
                         ' Commit happens only if the EED was saved. Otherwise disposing the
                         ' transaction discards the insertion, the erasing and the attribute value,
-                        ' while the written DWG file stays in the directory.
+                        ' while the written DWG file stays in the directory, and the object points
+                        ' at its original geometry again.
                         If saveEED(AcTrAct) Then
                             retVal = idBMBlockRef
                             AcTrAct.Commit()
+                        Else
+                            Me.GeomObjID = OrigGeomObjID
                         End If
 
                     Else

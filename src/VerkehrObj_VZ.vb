@@ -242,7 +242,8 @@ Public Class VerkehrObj_VZ
     Public Function addToBackGround(ByRef BackGroundObj As VerkehrObj_VZ) As Boolean
         Dim TestRet As Boolean = True
         pBackGroundObj = BackGroundObj
-        BackGroundObj.addToBackGround(Me)
+        ' The background links back once; its own call finds the link and stops there.
+        If BackGroundObj.pBackGroundObj IsNot Me Then BackGroundObj.addToBackGround(Me)
         Return TestRet
     End Function
 

@@ -15,14 +15,17 @@ Public Class ConfigTests
     End Sub
 
     <Fact>
-    Public Sub MissingSymbolFolderIsReportedAndNotRead()
+    Public Sub MissingSymbolFolderIsReportedAndNotStored()
         Reset()
         Dim Out As String
         Using Driver As New FormDriver
             Out = Run(Nothing, "HMAPVERKCONFIG", "DirectoryUserVZ", Path.Combine(WorkDir, "missing"))
             Assert.Equal({"angegebenes Verzeichnis existiert nicht"}, Driver.Messages)
         End Using
-        Assert.Contains("Symbolverzeichnis konnte nicht gelesen werden", Out)
+        ' The previous folder stays, so that no later save of another setting can store the
+        ' missing one.
+        Assert.Contains("DirectoryUserVZ = " & Path.Combine(DataDir, "symbols"), Out)
+        Assert.DoesNotContain("Symbolverzeichnis konnte nicht gelesen werden", Out)
     End Sub
 
     <Fact>

@@ -85,6 +85,15 @@ Public Class DrawingJobTests
         Assert.Equal("VT_VZ_101,VT_VZ_101_SW,VT_VZ_MAST,VT_VZ_MASTSICHT,VT_VZ00_GROUP", Names)
         ' The saved attribute height comes back, not the block's 2.5.
         Assert.Equal(5.0, BlockRefs.Single(Function(b) b.Key = "VT_VZ_101").Value("TEXT1").Height)
+        ' The new drawing had no draw order table; the group sign goes to the bottom, the mast on top.
+        Using TrAct As Transaction = Doc.Database.TransactionManager.StartTransaction
+            Dim Bt As BlockTable = DirectCast(TrAct.GetObject(Doc.Database.BlockTableId, OpenMode.ForRead), BlockTable)
+            Dim Ms As BlockTableRecord = DirectCast(TrAct.GetObject(Bt(BlockTableRecord.ModelSpace), OpenMode.ForRead), BlockTableRecord)
+            Dim Order = DirectCast(TrAct.GetObject(Ms.DrawOrderTableId, OpenMode.ForRead), DrawOrderTable).GetFullDrawOrder(0).Cast(Of ObjectId).
+                Select(Function(Id) DirectCast(TrAct.GetObject(Id, OpenMode.ForRead), BlockReference).Name).ToList
+            Assert.Equal("VT_VZ00_GROUP", Order.First)
+            Assert.Equal("VT_VZ_MAST", Order.Last)
+        End Using
     End Sub
 
     <Fact>

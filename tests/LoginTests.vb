@@ -16,6 +16,25 @@ Public Class LoginTests
     End Sub
 
     <Fact>
+    Public Sub PasswordIsNotStoredAndCancelUndoesEdits()
+        Reset()
+        Using Driver = LoginDriver()
+            Run(Nothing, "HMAPVERKLOGIN", "HMAPVERKLOGOUT")
+        End Using
+        Using Driver As New FormDriver
+            Driver.Answer("F_VerkDbLogin", Sub(f)
+                                               FormDriver.Ctl(Of TextBox)(f, "TXT_DBConnection").Text = "edited"
+                                               FormDriver.Click(f, "CMD_Cancel")
+                                           End Sub)
+            Run(Nothing, "HMAPVERKLOGIN")
+        End Using
+        Assert.Equal(ConnStr, VerkehrConfig.DBConn_ConnectionString)
+        Dim Saved As String = String.Concat(Directory.GetFiles(Environment.GetEnvironmentVariable("XDG_DATA_HOME"), "user.config", SearchOption.AllDirectories).Select(Function(f) File.ReadAllText(f)))
+        Assert.Contains(ConnStr, Saved)
+        Assert.DoesNotContain("DBConn_UserPWD", Saved)
+    End Sub
+
+    <Fact>
     Public Sub EmptyUserNameEndsTheLoginAtOnce()
         Reset()
         Using Driver As New FormDriver

@@ -38,7 +38,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private pExtmax As New Point3d(-1.0E+20, -1.0E+20, -1.0E+20)
         Private pFilename As String = ""
 
-        ''' <summary>buildDefaultDrawing: the tables, layer 0, model space (with its ACAD_SORTENTS table) etc.</summary>
+        ''' <summary>buildDefaultDrawing: the tables, layer 0, model space etc.; as in a new drawing, model space has no
+        ''' ACAD_SORTENTS table until DrawOrderTableId makes it.</summary>
         Public Sub New(buildDefaultDrawing As Boolean, noDocument As Boolean)
             pTM = New TransactionManager(Me)
             If buildDefaultDrawing Then BuildDefaults()
@@ -61,7 +62,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim ms As New BlockTableRecord With {.Name = BlockTableRecord.ModelSpace}
             bt.Add(ms)
             bt.Add(New BlockTableRecord With {.Name = BlockTableRecord.PaperSpace})
-            Dim x As ObjectId = ms.DrawOrderTableId
             If NextHandle < &H20 Then NextHandle = &H20
         End Sub
 
