@@ -1,5 +1,5 @@
 ''' <summary>
-''' J15 settings through the configuration command, with their checks, and J16 reading the symbol
+''' Settings through the configuration command, with their checks, and reading the symbol
 ''' library.
 ''' </summary>
 <Collection("host")>

@@ -1,8 +1,8 @@
 Imports Autodesk.AutoCAD.DatabaseServices
 
 ''' <summary>
-''' The jobs on the drawing: J7 query by window, J8 save, J9 delete, J10 layer check, J13 road
-''' marking to block, J14 spatial export when the connection closes.
+''' The jobs on the drawing: query by window, save, delete, layer check, road marking to block,
+''' spatial export when the connection closes.
 ''' </summary>
 <Collection("host")>
 Public Class DrawingJobTests

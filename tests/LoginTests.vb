@@ -1,5 +1,5 @@
 ''' <summary>
-''' J1 log in (dialog checks, up to four tries) and J2 log out, through the start's commands.
+''' Log in (dialog checks, up to four tries) and log out, through the start's commands.
 ''' </summary>
 <Collection("host")>
 Public Class LoginTests

@@ -1,6 +1,6 @@
 ''' <summary>
-''' The query dialog: J3 free SQL into the grid, J4 draw the chosen rows, J5 zoom to them, J6
-''' regenerate their spatial rows.
+''' The query dialog: free SQL into the grid, draw the chosen rows, zoom to them, regenerate
+''' their spatial rows.
 ''' </summary>
 <Collection("host")>
 Public Class QueryDialogTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J11 remove all road markings and J12 remove display rows without an open symbol row.
+''' Remove all road markings, and remove display rows without an open symbol row.
 ''' </summary>
 <Collection("host")>
 Public Class TableJobTests
