@@ -1323,8 +1323,7 @@ Public Class DBConn
     '------------------------------------------------------------------------------
     '
     Friend Shared Function getDataFromDB(ByRef SqlStr As String) As System.Data.DataTable
-        Dim ResTable As System.Data.DataTable = HMapDB.DBConn2.getDataFromDB(pDbConnType, SqlStr)
-        Return ResTable
+        Return HMapDB.DBConn2.getDataFromDB(pDbConnType, SqlStr)
     End Function
     '
     '------------------------------------------------------------------------------
@@ -1336,7 +1335,6 @@ Public Class DBConn
         'ERSTE Bodenmarkierung aus der Gruppierung sichern
         Dim RetValue As Boolean = False
         Dim FirstBl As Autodesk.AutoCAD.DatabaseServices.BlockReference
-        Dim FirstBlAttColl As Autodesk.AutoCAD.DatabaseServices.AttributeCollection
         '
         Dim FirstBlID As String
         Dim ExtMinPnt As Point3d

@@ -16,7 +16,6 @@ Public Class F_VerkDbQuery
 
 
     Private Sub CMD_Login_Click(sender As Object, e As EventArgs) Handles CMD_Login.Click
-        Dim dbConnOK As Boolean = False
         Try
             HMapVerkDB2_Login()
         Catch ex As Exception

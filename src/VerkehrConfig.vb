@@ -30,10 +30,9 @@ Public Class VerkehrConfig
     End Get
 
     Set(ByVal value As String)
-      Dim strOldStr As String = value
       ' Only an existing folder is stored and saved; a missing one is rejected with a message
       ' and the previous folder stays in effect.
-      If My.Computer.FileSystem.DirectoryExists(strOldStr) = False Then
+      If My.Computer.FileSystem.DirectoryExists(value) = False Then
         MsgBox("angegebenes Verzeichnis existiert nicht")
       Else
         My.Settings.HMapVerk_DirectoryUserVZ = value
@@ -56,9 +55,8 @@ Public Class VerkehrConfig
     End Get
 
     Set(ByVal value As String)
-      Dim strOldStr As String = value
       ' As with the sign folder, a missing folder is rejected and not stored.
-      If My.Computer.FileSystem.DirectoryExists(strOldStr) = False Then
+      If My.Computer.FileSystem.DirectoryExists(value) = False Then
         MsgBox("angegebenes Verzeichnis existiert nicht")
       Else
         My.Settings.HMapVerk_DirectoryBodenmarkierungen = value
@@ -79,9 +77,8 @@ Public Class VerkehrConfig
     End Get
 
     Set(ByVal value As String)
-      Dim strOldStr As String = value
       ' As with the sign folder, a missing folder is rejected and not stored.
-      If My.Computer.FileSystem.DirectoryExists(strOldStr) = False Then
+      If My.Computer.FileSystem.DirectoryExists(value) = False Then
         MsgBox("angegebenes Verzeichnis existiert nicht")
       Else
         My.Settings.HMapVerk_DirectoryOracleExport = value
