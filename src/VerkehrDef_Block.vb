@@ -60,8 +60,8 @@ Public Class VerkehrDef_BlockAttributes
         If Not BlRef.AttributeCollection Is Nothing AndAlso BlRef.AttributeCollection.Count > 0 Then
             For Each tmpeID As ObjectId In BlRef.AttributeCollection
                 If tmpeID.IsValid AndAlso Not tmpeID.IsErased Then
-                    Dim AcC As AttributeReference = getObjectByObjectID(TrAct, tmpeID, OpenMode.ForRead)
-                    Dim BlRefAttr As New VerkehrDef_BlockAttItem(AcC, BlRef.ScaleFactors)
+                    Dim AttRef As AttributeReference = getObjectByObjectID(TrAct, tmpeID, OpenMode.ForRead)
+                    Dim BlRefAttr As New VerkehrDef_BlockAttItem(AttRef, BlRef.ScaleFactors)
 
                     ' Keyed by upper-case, trimmed tag, so with duplicate tags the first
                     ' attribute wins. Invalid or erased IDs are skipped.
@@ -85,11 +85,11 @@ Public Class VerkehrDef_BlockAttItem
 
     Public Sub New(ByRef AttRef As AttributeReference, ByVal BlRefScaleFactors As Scale3d)
         pAttTagStr = AttRef.Tag.ToUpper.Trim
-        pTextStr = CType(AttRef, DBText).TextString
+        pTextStr = AttRef.TextString
         ' Divided by the size of the X scale of the reference to get the unscaled height: height
         ' 2.5 at X scale 0.5 or -0.5 (mirrored) gives 5. The width factor is kept as is.
-        pTextHeight = CType(AttRef, DBText).Height / Math.Abs(BlRefScaleFactors.X)
-        pTextWidthFactor = CType(AttRef, DBText).WidthFactor
+        pTextHeight = AttRef.Height / Math.Abs(BlRefScaleFactors.X)
+        pTextWidthFactor = AttRef.WidthFactor
         pIsVisible = Not AttRef.Invisible
     End Sub
 

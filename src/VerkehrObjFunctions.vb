@@ -838,10 +838,10 @@ Public Class VerkehrObjFunctions
 		If retObj IsNot Nothing Then
 			Dim DT_ZUG As DataTable = DBConn.getFromDB_BETRACHTUNG(Row("VS_ID").ToString, getDeleted)
 			If DT_ZUG IsNot Nothing AndAlso DT_ZUG.Rows.Count > 0 Then
-				For Each Zeilch As DataRow In DT_ZUG.Rows
+				For Each Zeile As DataRow In DT_ZUG.Rows
 					' The mast row must produce a VerkehrObj_Mast, otherwise the DirectCast
 					' throws.
-					drawFromDB_BETRACHTUNG(TrAct, ModSp, DirectCast(retObj, VerkehrObj_Mast), Zeilch, draw2D, draw3D, getDeleted)
+					drawFromDB_BETRACHTUNG(TrAct, ModSp, DirectCast(retObj, VerkehrObj_Mast), Zeile, draw2D, draw3D, getDeleted)
 				Next
 			End If
 		End If
@@ -877,22 +877,22 @@ Public Class VerkehrObjFunctions
 			Dim DT_Gruppe As DataTable = DBConn.getFromDB_GRUPPE(Row("VS_ID").ToString, getDeleted)
 			If DT_Gruppe IsNot Nothing AndAlso DT_Gruppe. _
 					Rows.Count > 0 Then
-				For Each Zeilch As DataRow In DT_Gruppe.Rows
+				For Each Zeile As DataRow In DT_Gruppe.Rows
 					drawFromDB_GROUP(TrAct, ModSp,
 									 MastObj,
 									 DirectCast(retObj, VerkehrObj_Betrachtung),
-									 Zeilch,
+									 Zeile,
 									 draw2D, draw3D, getDeleted)
 				Next
 			End If
 
 			Dim DT_VS As DataTable = DBConn.getFromDB_VZ(Row("VS_ID").ToString, getDeleted)
 			If DT_VS IsNot Nothing AndAlso DT_VS.Rows.Count > 0 Then
-				For Each Zeilch As DataRow In DT_VS.Rows
+				For Each Zeile As DataRow In DT_VS.Rows
 					drawFromDB_VZ(TrAct, ModSp,
 								  MastObj,
 								  DirectCast(retObj, VerkehrObj_Betrachtung),
-								  Zeilch,
+								  Zeile,
 								  draw2D, draw3D, getDeleted)
 				Next
 			End If
@@ -928,10 +928,10 @@ Public Class VerkehrObjFunctions
 
 			Dim DT_VS As DataTable = DBConn.getFromDB_VZ(Row("VS_ID").ToString, getDeleted)
 			If DT_VS IsNot Nothing AndAlso DT_VS.Rows.Count > 0 Then
-				For Each Zeilch As DataRow In DT_VS.Rows
+				For Each Zeile As DataRow In DT_VS.Rows
 					' Signs of a group are added to the view's children by drawFromDB_VZ, and are
 					' additionally registered with the group.
-					Dim newVzObj As VerkehrObj_Base = drawFromDB_VZ(TrAct, ModSp, MastObj, BetrObj, Zeilch, draw2D, draw3D, getDeleted)
+					Dim newVzObj As VerkehrObj_Base = drawFromDB_VZ(TrAct, ModSp, MastObj, BetrObj, Zeile, draw2D, draw3D, getDeleted)
 					If newVzObj IsNot Nothing Then
 						retObj.addGroupSlaveObj(DirectCast(newVzObj, VerkehrObj_VZ))
 					End If

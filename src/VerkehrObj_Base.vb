@@ -532,13 +532,13 @@ Public MustInherit Class VerkehrObj_Base
                 If Not (AcBlRef.AttributeCollection Is Nothing) AndAlso AcBlRef.AttributeCollection.Count > 0 Then
                     For Each AttRefObjID As ObjectId In AcBlRef.AttributeCollection
                         If AttRefObjID.IsValid AndAlso Not (AttRefObjID.IsErased) Then
-                            Dim ArAct As AttributeReference = TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, AttRefObjID, OpenMode.ForRead)
+                            Dim AttRef As AttributeReference = TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, AttRefObjID, OpenMode.ForRead)
                             ' Builds Sep1 + Tag + Sep2 + Text + Sep2 + Height + Sep2 +
                             ' WidthFactor for each attribute. Example with Sep1 "|" and Sep2
                             ' ";": "|NAME;A1;2.5;1|NR;7;2.5;0.8". Double.ToString uses the
                             ' current culture, so the decimal mark may be "," and can clash
                             ' with a "," separator.
-                            AttStr &= Sep1 & ArAct.Tag & Sep2 & ArAct.TextString & Sep2 & ArAct.Height.ToString & Sep2 & ArAct.WidthFactor.ToString
+                            AttStr &= Sep1 & AttRef.Tag & Sep2 & AttRef.TextString & Sep2 & AttRef.Height.ToString & Sep2 & AttRef.WidthFactor.ToString
                         End If
                     Next
                     ' Drops the leading Sep1, giving "NAME;A1;2.5;1|NR;7;2.5;0.8" for the

@@ -273,24 +273,24 @@ Public Class VerkehrObj_BMBase
 
                                 'Attribute "DB_ID", "DB_IDSTR", "DATE_START" und "DATE_END" löschen
                                 For Each attId As ObjectId In BrefObj.AttributeCollection
-                                    Dim AcC As AttributeReference = objTrans.GetObject(attId, OpenMode.ForRead)
+                                    Dim AttRef As AttributeReference = objTrans.GetObject(attId, OpenMode.ForRead)
 
                                     ' Erased only on the clone, so the new block does not inherit
                                     ' the old reference's IDs or dates. Only DB_IDSTR is carried
                                     ' over, through strBMIDLocked.
-                                    Select Case AcC.Tag.ToUpper
+                                    Select Case AttRef.Tag.ToUpper
                                         Case "DB_ID"
-                                            AcC.UpgradeOpen()
-                                            AcC.Erase()
+                                            AttRef.UpgradeOpen()
+                                            AttRef.Erase()
                                         Case "DB_IDSTR"
-                                            AcC.UpgradeOpen()
-                                            AcC.Erase()
+                                            AttRef.UpgradeOpen()
+                                            AttRef.Erase()
                                         Case "DATE_START"
-                                            AcC.UpgradeOpen()
-                                            AcC.Erase()
+                                            AttRef.UpgradeOpen()
+                                            AttRef.Erase()
                                         Case "DATE_END"
-                                            AcC.UpgradeOpen()
-                                            AcC.Erase()
+                                            AttRef.UpgradeOpen()
+                                            AttRef.Erase()
                                     End Select
 
                                 Next
